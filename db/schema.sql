@@ -1,0 +1,26 @@
+-- Tables and columns that src/CostClass.vb reads and writes.
+CREATE TABLE IF NOT EXISTS ProductLevel (ProductLevelID int PRIMARY KEY, ProductLevelName varchar(100), ProductLevelOrder int DEFAULT 0, IsShop tinyint DEFAULT 0, IsInv tinyint DEFAULT 0, CalculateCostType int DEFAULT 0, Deleted tinyint DEFAULT 0);
+CREATE TABLE IF NOT EXISTS StaffAccess (StaffRoleID int, ProductLevelID int, PRIMARY KEY (StaffRoleID, ProductLevelID));
+CREATE TABLE IF NOT EXISTS StaffRoleAccessInventory (StaffRoleID int, ProductLevelID int, PRIMARY KEY (StaffRoleID, ProductLevelID));
+CREATE TABLE IF NOT EXISTS ProgramPropertyValue (ProgramTypeID int, PropertyID int, KeyID int, PropertyValue int, PRIMARY KEY (ProgramTypeID, PropertyID, KeyID));
+CREATE TABLE IF NOT EXISTS MaterialCostGroup (MaterialCostGroupID int PRIMARY KEY, StartDate date, EndDate date, InsertStaffID int, UpdateStaffID int, InsertDate datetime, UpdateDate datetime);
+CREATE TABLE IF NOT EXISTS MaterialCostTable (MaterialCostGroupID int, MaterialID int, SelectUnitLargeID int, MaterialPrice decimal(18,4), UnitSmallID int, UnitSmallRatio decimal(18,4), PRIMARY KEY (MaterialCostGroupID, MaterialID));
+CREATE TABLE IF NOT EXISTS MaterialGroup (MaterialGroupID int PRIMARY KEY, Deleted tinyint DEFAULT 0);
+CREATE TABLE IF NOT EXISTS MaterialDept (MaterialDeptID int PRIMARY KEY, MaterialGroupID int, Deleted tinyint DEFAULT 0);
+CREATE TABLE IF NOT EXISTS Materials (MaterialID int PRIMARY KEY, MaterialDeptID int, MaterialCode varchar(20), MaterialName varchar(100), Deleted tinyint DEFAULT 0);
+CREATE TABLE IF NOT EXISTS UnitLarge (UnitLargeID int PRIMARY KEY, UnitLargeName varchar(100));
+CREATE TABLE IF NOT EXISTS UnitSmall (UnitSmallID int PRIMARY KEY, UnitSmallName varchar(100));
+CREATE TABLE IF NOT EXISTS UnitRatio (UnitLargeID int, UnitSmallID int, UnitSmallRatio decimal(18,4), PRIMARY KEY (UnitLargeID, UnitSmallID));
+CREATE TABLE IF NOT EXISTS Document (DocumentID int, ShopID int, DocumentTypeID int, DocumentStatus int, DocumentDate date, ProductLevelID int, PRIMARY KEY (DocumentID, ShopID));
+CREATE TABLE IF NOT EXISTS DocDetail (DocumentID int, ShopID int, ProductID int, ProductPricePerUnit decimal(18,4), ProductNetPrice decimal(18,4), UnitSmallAmount decimal(18,4));
+CREATE TABLE IF NOT EXISTS DocumentType (DocumentTypeID int, ShopID int, LangID int, MovementInStock int, CalculateStandardProfitLoss tinyint, PRIMARY KEY (DocumentTypeID, ShopID, LangID));
+CREATE TABLE IF NOT EXISTS ProductGroup (ProductGroupID int PRIMARY KEY, Deleted tinyint DEFAULT 0);
+CREATE TABLE IF NOT EXISTS ProductDept (ProductDeptID int PRIMARY KEY, ProductGroupID int, Deleted tinyint DEFAULT 0);
+CREATE TABLE IF NOT EXISTS Products (ProductID int PRIMARY KEY, ProductDeptID int, ProductCode varchar(20), ProductName varchar(100), ProductSet tinyint DEFAULT 0, Deleted tinyint DEFAULT 0);
+CREATE TABLE IF NOT EXISTS ProductCostTable (ProductCode varchar(20) PRIMARY KEY, ProductCost decimal(18,4));
+CREATE TABLE IF NOT EXISTS PComponentGroup (PGroupID int, ProductID int, EndDate datetime, PRIMARY KEY (PGroupID, ProductID));
+CREATE TABLE IF NOT EXISTS ProductComponent (PGroupID int, ProductID int, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int, PRIMARY KEY (PGroupID, ProductID, MaterialID));
+CREATE TABLE IF NOT EXISTS OrderTransaction (TransactionID int, ComputerID int, ShopID int, SaleDate date, ReceiptID int, ReceiptMonth tinyint, ReceiptYear smallint, DocType int, TransactionStatusID int, PRIMARY KEY (TransactionID, ComputerID));
+CREATE TABLE IF NOT EXISTS OrderDetail (OrderDetailID int, TransactionID int, ComputerID int, ProductID int, ProductSetType int DEFAULT 0, Amount decimal(18,4), PRIMARY KEY (OrderDetailID, TransactionID, ComputerID));
+CREATE TABLE IF NOT EXISTS OrderProductLinkDetail (OrderDetailID int, TransactionID int, ComputerID int, OrderLinkID int, ProductID int, PRIMARY KEY (OrderDetailID, TransactionID, ComputerID));
+CREATE TABLE IF NOT EXISTS OrderSpaProductSetLinkDetail (OrderDetailID int, TransactionID int, ComputerID int, OrderLinkID int, ProductID int, PRIMARY KEY (OrderDetailID, TransactionID, ComputerID));
