@@ -125,7 +125,7 @@ Public Class CostClass
             sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount from document a, docdetail b, documenttype c where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and c.DocumentTypeID IN (2,39) and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & ShopID.ToString & " group by b.ProductID"
             objDB.sqlExecute("insert into " & TableName & "_Rec " & sSQLString, objCnn)
 
-            sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount,IF(d.BeginningPricePerUnit is NULL,0,d.BeginningPricePerUnit) AS BeginningPricePerUnit from document a, docdetail b, documenttype c left outer join " & TableName & "_Begin d ON b.ProductID=d.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & orderID.ToString & " group by b.ProductID"
+            sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount,IF(d.BeginningPricePerUnit is NULL,0,d.BeginningPricePerUnit) AS BeginningPricePerUnit from (document a, docdetail b, documenttype c) left outer join " & TableName & "_Begin d ON b.ProductID=d.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & orderID.ToString & " group by b.ProductID"
 
             objDB.sqlExecute("Drop Table If Exists " & TableName & "_Stock", objCnn)
             objDB.sqlExecute("create table if not exists " & TableName & "_Stock (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
@@ -183,7 +183,7 @@ Public Class CostClass
         sSQLString = " select b.MaterialID,a.BeginningPricePerUnit from " & TableName & "_Begin a left outer join Materials b ON a.MaterialID=b.MaterialID where b.MaterialID is not NULL AND b.MaterialID NOT IN (" & strMaterialLst & ")"
         objDB.sqlExecute("insert into " & TableName & "_Begin " & sSQLString, objCnn)
 
-        sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount,IF(d.BeginningPricePerUnit is NULL,0,d.BeginningPricePerUnit) AS BeginningPricePerUnit from document a, docdetail b, documenttype c left outer join " & TableName & "_Begin d ON b.ProductID=d.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & orderID.ToString & " group by b.ProductID"
+        sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount,IF(d.BeginningPricePerUnit is NULL,0,d.BeginningPricePerUnit) AS BeginningPricePerUnit from (document a, docdetail b, documenttype c) left outer join " & TableName & "_Begin d ON b.ProductID=d.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & orderID.ToString & " group by b.ProductID"
 
         objDB.sqlExecute("Drop Table If Exists " & TableName & "_Stock", objCnn)
         objDB.sqlExecute("create table if not exists " & TableName & "_Stock (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
@@ -264,13 +264,13 @@ Public Class CostClass
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductCost", objCnn)
         objDB.sqlExecute("create table DummyProductCost (ID int AUTO_INCREMENT UNIQUE, TotalNum int, ProductCode varchar(100), ProductName varchar(100))", objCnn)
 
-        strSQL = "select count(*), p.ProductCode, p.ProductName from Products p, ProductDept pd, ProductGroup pg where p.ProductDeptID=pd.ProductDeptID AND pd.ProductGroupID=pg.ProductGroupID AND p.Deleted=0 AND pd.Deleted=0 AND pg.Deleted=0 group by p.ProductCode,p.ProductName order by p.ProductCode"
+        strSQL = "select count(*), a.ProductCode, a.ProductName from Products a, ProductDept md, ProductGroup mg where a.ProductDeptID=md.ProductDeptID AND md.ProductGroupID=mg.ProductGroupID AND a.Deleted=0 AND md.Deleted=0 AND mg.Deleted=0 " & strAnd & " group by a.ProductCode,a.ProductName order by a.ProductCode"
         objDB.sqlExecute("insert into DummyProductCost (TotalNum,ProductCode,ProductName) " & strSQL, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductCostTemp", objCnn)
         objDB.sqlExecute("create table DummyProductCostTemp (ProductCode varchar(100), ProductName varchar(100), ProductCost decimal(18,4))", objCnn)
 
-        strSQL = "select * from DummyProductCost a left outer join Productcosttable b ON a.ProductCode=b.ProductCode where 0=0 " & strAnd & " order by a.ProductCode"
+        strSQL = "select * from DummyProductCost a left outer join Productcosttable b ON a.ProductCode=b.ProductCode where 0=0 order by a.ProductCode"
 
         dsProduct = objDB.List(strSQL, objCnn)
 
