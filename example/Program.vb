@@ -24,11 +24,7 @@ Module Program
             Dim nextMonth = New Date(year, month, 1).AddMonths(1)
             cost.ProductStdCost("ExampleProductCost", shopID, month, year, "{ d '" & year & "-" & month & "-1' }", "{ d '" & nextMonth.Year & "-" & nextMonth.Month & "-1' }", cnn)
             Console.WriteLine("Product standard costs of " & month & "/" & year & ":")
-            Dim costs As New DataTable
-            Using da As New MySqlDataAdapter("select ProductID, TotalProductCost from ExampleProductCost order by ProductID", cnn)
-                da.Fill(costs)
-            End Using
-            For Each row As DataRow In costs.Rows
+            For Each row As DataRow In New MySQL5DBClass.POSControl.CDBUtil().List("select ProductID, TotalProductCost from ExampleProductCost order by ProductID", cnn).Rows
                 Console.WriteLine("  " & row("ProductID") & " " & row("TotalProductCost"))
             Next
         End Using

@@ -35,11 +35,7 @@ Public MustInherit Class DbTest
     End Sub
 
     Protected Function Query(sql As String) As DataTable
-        Dim dt As New DataTable
-        Using da As New MySqlDataAdapter(sql, cnn)
-            da.Fill(dt)
-        End Using
-        Return dt
+        Return New MySQL5DBClass.POSControl.CDBUtil().List(sql, cnn)
     End Function
 
     ' The values of one column, joined with commas.

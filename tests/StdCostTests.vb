@@ -40,6 +40,10 @@ Public Class StdCostTests
         Return Col(Query("select concat_ws(' ',MaterialID,TotalPrice,TotalAmount,BeginningPricePerUnit) AS x from " & table & " order by MaterialID"), "x")
     End Function
 
+    Function ProductCosts() As String
+        Return Col(Query("select concat(ProductID,' ',TotalProductCost) AS x from ProductCostT order by ProductID"), "x")
+    End Function
+
     <Fact>
     Sub MaterialStdCostByCostingType()
         cost.MaterialStdCost("StdCostT", 12, 2026, 2, cnn)
@@ -66,7 +70,7 @@ Public Class StdCostTests
     Sub ProductStdCostFromComponentsAndSoldSets()
         SaleOfSets()
         cost.ProductStdCost("ProductCostT", 2, 12, 2026, December, January, cnn)
-        Assert.Equal("10 60.0000,20 90.0000,21 30.0000,30 30.0000,40 120.0000", Col(Query("select concat(ProductID,' ',TotalProductCost) AS x from ProductCostT order by ProductID"), "x"))
+        Assert.Equal("10 60.0000,20 90.0000,21 30.0000,30 30.0000,40 120.0000", ProductCosts())
     End Sub
 
     <Fact>
@@ -75,7 +79,7 @@ Public Class StdCostTests
         Insert("ProgramPropertyValue", {2, 4, 1, -1})
         Insert("ProductCostTable", {"1001", 55})
         cost.ProductStdCost("ProductCostT", 2, 12, 2026, December, January, cnn)
-        Assert.Equal("10 55.0000", Col(Query("select concat(ProductID,' ',TotalProductCost) AS x from ProductCostT"), "x"))
+        Assert.Equal("10 55.0000", ProductCosts())
     End Sub
 
     <Fact>
