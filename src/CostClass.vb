@@ -131,7 +131,7 @@ Public Class CostClass
             objDB.sqlExecute("create table if not exists " & TableName & "_Stock (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
             objDB.sqlExecute("insert into " & TableName & "_Stock " & sSQLString, objCnn)
 
-            sSQLString = " select a.MaterialID,TotalPrice,TotalAmount,BeginningPricePerUnit,IF(TotalAmount = 0,BeginningPricePerUnit,TotalPrice/TotalAmount) AS PricePerUnit,1, RecTotalPrice, RecTotalAmount from " & TableName & "_Stock a left outer join " & TableName & "_Rec b ON a.MaterialID=b.MaterialID"
+            sSQLString = " select a.MaterialID,TotalPrice,TotalAmount,BeginningPricePerUnit,1,IF(TotalAmount = 0,BeginningPricePerUnit,TotalPrice/TotalAmount) AS PricePerUnit, RecTotalPrice, RecTotalAmount from " & TableName & "_Stock a left outer join " & TableName & "_Rec b ON a.MaterialID=b.MaterialID"
 
             objDB.sqlExecute("Drop Table If Exists " & TableName, objCnn)
             objDB.sqlExecute("create table if not exists " & TableName & " (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), BeginningAmount decimal(18,4), PricePerUnit decimal(18,4), RecTotalPrice decimal(18,4), RecTotalAmount decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)

@@ -37,7 +37,7 @@ Public Class StdCostTests
     End Sub
 
     Function MaterialCosts(table As String) As String
-        Return Col(Query("select concat_ws(' ',MaterialID,TotalPrice,TotalAmount,BeginningPricePerUnit) AS x from " & table & " order by MaterialID"), "x")
+        Return Col(Query("select concat_ws(' ',MaterialID,TotalPrice,TotalAmount,BeginningPricePerUnit,PricePerUnit) AS x from " & table & " order by MaterialID"), "x")
     End Function
 
     Function ProductCosts() As String
@@ -47,7 +47,7 @@ Public Class StdCostTests
     <Fact>
     Sub MaterialStdCostByCostingType()
         cost.MaterialStdCost("StdCostT", 12, 2026, 2, cnn)
-        Assert.Equal("1 300.0000 1000.0000 250.0000,2 0.0000 1.0000 0.0000", MaterialCosts("StdCostT"))
+        Assert.Equal("1 300.0000 1000.0000 250.0000 1.0000,2 0.0000 1.0000 0.0000 1.0000", MaterialCosts("StdCostT"))
 
         Insert("ProgramPropertyValue", {2, 4, 1, -1})
         cost.MaterialStdCost("StdCostT", 12, 2026, 2, cnn)
@@ -56,14 +56,14 @@ Public Class StdCostTests
         Exec("TRUNCATE TABLE ProgramPropertyValue")
         StockDocuments()
         cost.MaterialStdCost("StdCostT", 12, 2026, 2, cnn)
-        Assert.Equal("1 4600.0000 15000.0000 0.0000", MaterialCosts("StdCostT"))
+        Assert.Equal("1 4600.0000 15000.0000 0.0000 0.3067", MaterialCosts("StdCostT"))
     End Sub
 
     <Fact>
     Sub OldMaterialStdCostReadsTheLevelThatTheShopNames()
         StockDocuments()
         cost.MaterialStdCost_Old("StdCostOld", 12, 2026, 3, cnn)
-        Assert.Equal("1 4600.0000 15000.0000 0.0000", MaterialCosts("StdCostOld"))
+        Assert.Equal("1 4600.0000 15000.0000 0.0000 0.3067", MaterialCosts("StdCostOld"))
     End Sub
 
     <Fact>
