@@ -262,13 +262,13 @@ Public Class CostClass
         End If
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductCost", objCnn)
-        objDB.sqlExecute("create table DummyProductCost (ID int AUTO_INCREMENT UNIQUE, TotalNum int, ProductCode varchar(100), ProductName varchar(100))", objCnn)
+        objDB.sqlExecute("create temporary table DummyProductCost (ID int AUTO_INCREMENT UNIQUE, TotalNum int, ProductCode varchar(100), ProductName varchar(100))", objCnn)
 
         strSQL = "select count(*), a.ProductCode, a.ProductName from Products a, ProductDept md, ProductGroup mg where a.ProductDeptID=md.ProductDeptID AND md.ProductGroupID=mg.ProductGroupID AND a.Deleted=0 AND md.Deleted=0 AND mg.Deleted=0 " & strAnd & " group by a.ProductCode,a.ProductName order by a.ProductCode"
         objDB.sqlExecute("insert into DummyProductCost (TotalNum,ProductCode,ProductName) " & strSQL, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductCostTemp", objCnn)
-        objDB.sqlExecute("create table DummyProductCostTemp (ProductCode varchar(100), ProductName varchar(100), ProductCost decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummyProductCostTemp (ProductCode varchar(100), ProductName varchar(100), ProductCost decimal(18,4))", objCnn)
 
         strSQL = "select * from DummyProductCost a left outer join Productcosttable b ON a.ProductCode=b.ProductCode where 0=0 order by a.ProductCode"
 
