@@ -31,7 +31,7 @@ Public Class CostClass
         Dim dsProductLevelParam As New DataTable
         dsProductLevelParam = GetProductLevel(ShopID, objCnn)
 
-        Dim orderID As Integer = 0
+        Dim CostProductLevelID As Integer = 0
         Dim CostingType As Integer = -2
         Dim dsProperty As DataTable = objDB.List("select * from ProgramPropertyValue where ProgramTypeID=2 AND PropertyID=4 AND KeyID=1", objCnn)
 
@@ -45,9 +45,9 @@ Public Class CostClass
         If dsProperty.Rows.Count > 0 Then
             CostingType = dsProperty.Rows(0)("PropertyValue")
             If CostingType > 0 Then
-                orderID = dsProperty.Rows(0)("PropertyValue")
+                CostProductLevelID = dsProperty.Rows(0)("PropertyValue")
             ElseIf CostingType = 0 Then
-                orderID = ShopID
+                CostProductLevelID = ShopID
             End If
         End If
 
@@ -125,7 +125,7 @@ Public Class CostClass
             sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount from document a, docdetail b, documenttype c where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and c.DocumentTypeID IN (2,39) and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & ShopID.ToString & " group by b.ProductID"
             objDB.sqlExecute("insert into " & TableName & "_Rec " & sSQLString, objCnn)
 
-            sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount,IF(d.BeginningPricePerUnit is NULL,0,d.BeginningPricePerUnit) AS BeginningPricePerUnit from (document a, docdetail b, documenttype c) left outer join " & TableName & "_Begin d ON b.ProductID=d.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & orderID.ToString & " group by b.ProductID"
+            sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount,IF(d.BeginningPricePerUnit is NULL,0,d.BeginningPricePerUnit) AS BeginningPricePerUnit from (document a, docdetail b, documenttype c) left outer join " & TableName & "_Begin d ON b.ProductID=d.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & CostProductLevelID.ToString & " group by b.ProductID"
 
             objDB.sqlExecute("Drop Table If Exists " & TableName & "_Stock", objCnn)
             objDB.sqlExecute("create table if not exists " & TableName & "_Stock (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
@@ -146,7 +146,7 @@ Public Class CostClass
     Function MaterialStdCost_Old(ByVal TableName As String, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection) As String
         Dim I As Integer
         Dim sSQLString As String
-        Dim orderID As Integer = 0
+        Dim CostProductLevelID As Integer = 0
         Dim dsTempMaterial As DataTable
         Dim strMaterialLst As String
         Dim strBuilder As Text.StringBuilder
@@ -157,11 +157,11 @@ Public Class CostClass
 
         If dsProductLevelParam.Rows.Count > 0 Then
             If dsProductLevelParam.Rows(0)("CalculateCostType") > 0 Then
-                orderID = dsProductLevelParam.Rows(0)("CalculateCostType")
+                CostProductLevelID = dsProductLevelParam.Rows(0)("CalculateCostType")
             End If
         End If
 
-        sSQLString = "select b.ProductID AS MaterialID,b.ProductPricePerUnit from document a, docdetail b, documenttype c where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documenttypeid=10 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & orderID.ToString
+        sSQLString = "select b.ProductID AS MaterialID,b.ProductPricePerUnit from document a, docdetail b, documenttype c where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documenttypeid=10 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & CostProductLevelID.ToString
 
         objDB.sqlExecute("Drop Table If Exists " & TableName & "_Begin", objCnn)
         objDB.sqlExecute("create table if not exists " & TableName & "_Begin (MaterialID int, BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
@@ -183,7 +183,7 @@ Public Class CostClass
         sSQLString = " select b.MaterialID,a.BeginningPricePerUnit from " & TableName & "_Begin a left outer join Materials b ON a.MaterialID=b.MaterialID where b.MaterialID is not NULL AND b.MaterialID NOT IN (" & strMaterialLst & ")"
         objDB.sqlExecute("insert into " & TableName & "_Begin " & sSQLString, objCnn)
 
-        sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount,IF(d.BeginningPricePerUnit is NULL,0,d.BeginningPricePerUnit) AS BeginningPricePerUnit from (document a, docdetail b, documenttype c) left outer join " & TableName & "_Begin d ON b.ProductID=d.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & orderID.ToString & " group by b.ProductID"
+        sSQLString = " select b.ProductID as MaterialID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice, sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount,IF(d.BeginningPricePerUnit is NULL,0,d.BeginningPricePerUnit) AS BeginningPricePerUnit from (document a, docdetail b, documenttype c) left outer join " & TableName & "_Begin d ON b.ProductID=d.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & CostProductLevelID.ToString & " group by b.ProductID"
 
         objDB.sqlExecute("Drop Table If Exists " & TableName & "_Stock", objCnn)
         objDB.sqlExecute("create table if not exists " & TableName & "_Stock (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
@@ -490,31 +490,31 @@ Public Class CostClass
     End Function
 
     Function FlexibleProductStdCost(ByVal ProductID As Integer, ByVal ShopID As Integer, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal objCnn As MySqlConnection) As DataTable
-        Dim strTimeStamp, TempDBName As String
+        Dim strTimeStamp, TempTableName As String
         Dim dsStdCost As DataTable
         Dim sSQLString, CostTableName As String
 
         strTimeStamp = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
         sSQLString = ""
-        TempDBName = "DummyFlexibleProduct_" & strTimeStamp
+        TempTableName = "DummyFlexibleProduct_" & strTimeStamp
         sSQLString = "select a.ShopID,a.SaleDate,a.TransactionID,a.ComputerID,b.OrderDetailID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,a.DocType,b.ProductID,p.ProductCode,p.ProductName,x.ProductID,p2.ProductCode,p2.ProductName,y.Amount,b.ProductSetType,e.MaterialID,m.MaterialCode,m.MaterialName,e.MaterialAmount,e.UnitSmallID,u.UnitSmallName  from ordertransaction a, orderdetail b, orderspaproductsetlinkdetail x, orderdetail y, productcomponent e, Products p, Products p2, Materials m, UnitSmall u  where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID  AND b.OrderDetailID=x.OrderLinkID AND a.TransactionID=x.TransactionID AND a.ComputerID=x.ComputerID  AND x.OrderDetailID=y.OrderDetailID AND x.TransactionID=y.TransactionID AND x.ComputerID=y.ComputerID  AND x.ProductID=e.ProductID AND a.TransactionStatusID=2  AND b.ProductID=p.ProductID AND x.ProductID=p2.ProductID AND e.MaterialID=m.MaterialID AND e.UnitSmallID=u.UnitSmallID  AND a.ShopID=" & ShopID.ToString & " AND b.ProductID=" & ProductID.ToString & " AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS " & TempDBName, objCnn)
-        objDB.sqlExecute("create table if not exists " & TempDBName & " (ShopID int,SaleDate datetime, TransactionID int, ComputerID int, OrderDetailID int, ReceiptID int, ReceiptMonth tinyint, ReceiptYear smallint, DocType int, ProductID int, ProductCode varchar(20), ProductName varchar(100), SubProductID int, SubProductCode varchar(20), SubProductName varchar(100), SubAmount decimal(18,4), ProductSet tinyint, MaterialID int, MaterialCode varchar(20), MaterialName varchar(100), MaterialAmount decimal(18,4), UnitSmallID int, UnitSmallName varchar(100))", objCnn)
+        objDB.sqlExecute("DROP TABLE IF EXISTS " & TempTableName, objCnn)
+        objDB.sqlExecute("create table if not exists " & TempTableName & " (ShopID int,SaleDate datetime, TransactionID int, ComputerID int, OrderDetailID int, ReceiptID int, ReceiptMonth tinyint, ReceiptYear smallint, DocType int, ProductID int, ProductCode varchar(20), ProductName varchar(100), SubProductID int, SubProductCode varchar(20), SubProductName varchar(100), SubAmount decimal(18,4), ProductSet tinyint, MaterialID int, MaterialCode varchar(20), MaterialName varchar(100), MaterialAmount decimal(18,4), UnitSmallID int, UnitSmallName varchar(100))", objCnn)
 
-        objDB.sqlExecute("insert into " & TempDBName & " " & sSQLString, objCnn)
+        objDB.sqlExecute("insert into " & TempTableName & " " & sSQLString, objCnn)
 
         sSQLString = "select a.ShopID,a.SaleDate,a.TransactionID,a.ComputerID,b.OrderDetailID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,a.DocType,b.ProductID,p.ProductCode,p.ProductName,x.ProductID,p2.ProductCode,p2.ProductName,y.Amount,b.ProductSetType,e.MaterialID,m.MaterialCode,m.MaterialName,e.MaterialAmount,e.UnitSmallID,u.UnitSmallName  from ordertransaction a, orderdetail b, orderproductlinkdetail x, orderdetail y, productcomponent e, Products p, Products p2, Materials m, UnitSmall u  where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID  AND b.OrderDetailID=x.OrderLinkID AND a.TransactionID=x.TransactionID AND a.ComputerID=x.ComputerID  AND x.OrderDetailID=y.OrderDetailID AND x.TransactionID=y.TransactionID AND x.ComputerID=y.ComputerID  AND x.ProductID=e.ProductID AND a.TransactionStatusID=2  AND b.ProductID=p.ProductID AND x.ProductID=p2.ProductID AND e.MaterialID=m.MaterialID AND e.UnitSmallID=u.UnitSmallID  AND a.ShopID=" & ShopID.ToString & " AND b.ProductID=" & ProductID.ToString & " AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate
 
-        objDB.sqlExecute("insert into " & TempDBName & " " & sSQLString, objCnn)
+        objDB.sqlExecute("insert into " & TempTableName & " " & sSQLString, objCnn)
 
         CostTableName = "StdCost" & strTimeStamp
         MaterialStdCost(CostTableName, SelMonth, SelYear, ShopID, objCnn)
 
-        sSQLString = "select * from " & TempDBName & " a left outer join " & CostTableName & " b ON a.MaterialID=b.MaterialID order by SaleDate,TransactionID,ComputerID,OrderDetailID,ProductID"
+        sSQLString = "select * from " & TempTableName & " a left outer join " & CostTableName & " b ON a.MaterialID=b.MaterialID order by SaleDate,TransactionID,ComputerID,OrderDetailID,ProductID"
         dsStdCost = objDB.List(sSQLString, objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS " & TempDBName, objCnn)
+        objDB.sqlExecute("DROP TABLE IF EXISTS " & TempTableName, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS " & CostTableName, objCnn)
 
         Return dsStdCost
