@@ -28,9 +28,6 @@ Public Class CostClass
         Dim PrevStartDate As String
         Dim PrevMonth, PrevYear As Integer
 
-        Dim dsProductLevelParam As New DataTable
-        dsProductLevelParam = GetProductLevel(ShopID, objCnn)
-
         Dim CostProductLevelID As Integer = 0
         Dim CostingType As Integer = -2
         Dim dsProperty As DataTable = objDB.List("select * from ProgramPropertyValue where ProgramTypeID=2 AND PropertyID=4 AND KeyID=1", objCnn)
@@ -152,8 +149,7 @@ Public Class CostClass
         Dim strBuilder As Text.StringBuilder
 
 
-        Dim dsProductLevelParam As New DataTable
-        dsProductLevelParam = GetProductLevel(ShopID, objCnn)
+        Dim dsProductLevelParam As DataTable = GetProductLevel(ShopID, objCnn)
 
         If dsProductLevelParam.Rows.Count > 0 Then
             If dsProductLevelParam.Rows(0)("CalculateCostType") > 0 Then
@@ -225,9 +221,7 @@ Public Class CostClass
             End If
         End If
 
-        Dim dsProductLevel As DataTable = objDB.List(strSQL, objCnn)
-
-        Return dsProductLevel
+        Return objDB.List(strSQL, objCnn)
 
     End Function
 
@@ -343,7 +337,6 @@ Public Class CostClass
 
         Dim sSQLString As String
         Dim strAnd As String
-        Dim dsMaterialCostGroup As DataTable
 
         If MaterialCostGroupID > 0 And IsNumeric(MaterialCostGroupID) Then
             strAnd = strAnd & " AND MaterialCostGroupID=" & MaterialCostGroupID.ToString
@@ -351,15 +344,12 @@ Public Class CostClass
 
         sSQLString = "select MaterialCostGroupID,StartDate,EndDate,MONTH(StartDate) AS StartMonth, YEAR(StartDate) AS StartYear, MONTH(DATE_SUB(EndDate,INTERVAL 1 DAY)) AS EndMonth, YEAR(DATE_SUB(EndDate,INTERVAL 1 DAY)) AS EndYear, CONCAT(MONTH(StartDate),'/',YEAR(StartDate),' - ',MONTH(DATE_SUB(EndDate,INTERVAL 1 DAY)),'/',YEAR(DATE_SUB(EndDate,INTERVAL 1 DAY))) AS DateRangeString from MaterialCostGroup where 0=0 " & strAnd & " order by StartDate,EndDate"
 
-        dsMaterialCostGroup = objDB.List(sSQLString, objCnn)
-
-        Return dsMaterialCostGroup
+        Return objDB.List(sSQLString, objCnn)
 
     End Function
 
     Function SetMaterialCost(ByVal MaterialCostGroupID As Integer, ByVal MaterialGroupID As Integer, ByVal MaterialDeptID As Integer, ByVal MaterialID As Integer, ByVal Keywords As String, ByVal OrderParam As String, ByVal objCnn As MySqlConnection) As DataTable
         Dim strAnd, sSQLString As String
-        Dim dsMaterial As DataTable
 
         If Trim(OrderParam) = "" Then
             OrderParam = " a.MaterialCode"
@@ -384,9 +374,7 @@ Public Class CostClass
 
         sSQLString = "select mg.*,md.*,a.*,b.SelectUnitLargeID,b.MaterialPrice,ul.UnitLargeName from materialgroup mg, materialdept md, materials a left outer join materialcosttable b ON a.MaterialID=b.MaterialID AND b.MaterialCostGroupID=" & MaterialCostGroupID.ToString & " left outer join UnitLarge ul ON b.SelectUnitLargeID=ul.UnitLargeID where mg.materialgroupid=md.materialgroupid and md.materialdeptid=a.materialdeptid and mg.deleted=0 and md.deleted=0 and a.deleted=0 " & strAnd & " order by " & OrderParam
 
-        dsMaterial = objDB.List(sSQLString, objCnn)
-
-        Return dsMaterial
+        Return objDB.List(sSQLString, objCnn)
 
     End Function
 
@@ -398,7 +386,7 @@ Public Class CostClass
         Dim i As Integer
         Dim updateID() As String
         Dim sSQLString As String
-        Dim UnitCode, MaterialUpdateDate As String
+        Dim UnitCode As String
 
         'initial for Error Handling
         Dim strResult As String = "Test Result<br>"
@@ -434,8 +422,7 @@ Public Class CostClass
         Next
 
         If IsNumeric(Request.Form("MaterialCostGroupIDUpdate")) Then
-            MaterialUpdateDate = DateTimeUtil.CurrentDateTime
-            sSQLString = "update MaterialCostGroup set UpdateDate=" & MaterialUpdateDate & " where MaterialCostGroupID=" & Request.Form("MaterialCostGroupIDUpdate").ToString
+            sSQLString = "update MaterialCostGroup set UpdateDate=" & DateTimeUtil.CurrentDateTime & " where MaterialCostGroupID=" & Request.Form("MaterialCostGroupIDUpdate").ToString
 
             objDB.sqlExecute(sSQLString, objCnn)
         End If
