@@ -166,8 +166,8 @@ Public Class CostClass
         dsTempMaterial = objDB.List("select * from " & TableName & "_Begin", objCnn)
 
         strBuilder = New Text.StringBuilder
-        For i = 0 To dsTempMaterial.Rows.Count - 1
-            strBuilder = strBuilder.Append(dsTempMaterial.Rows(i)("MaterialID").ToString & ",")
+        For I = 0 To dsTempMaterial.Rows.Count - 1
+            strBuilder = strBuilder.Append(dsTempMaterial.Rows(I)("MaterialID").ToString & ",")
         Next
         strBuilder = strBuilder.Append("0")
         strMaterialLst = strBuilder.ToString
