@@ -1,7 +1,5 @@
 Imports MySql.Data.MySqlClient
 
-Imports MySQL5DBClass
-
 Public Class CostClass
     Dim objDB As New MySQL5DBClass.POSControl.CDBUtil
     Dim DateTimeUtil As New GlobalFunctions.MyDateTime
