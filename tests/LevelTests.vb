@@ -1,4 +1,4 @@
-' Jobs 1 to 3: shops, stores and the costing type.
+' Shops, stores and the costing type.
 Public Class LevelTests
     Inherits DbTest
 

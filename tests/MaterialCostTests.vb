@@ -1,4 +1,4 @@
-' Jobs 4 to 7: cost periods and the material prices in them.
+' Cost periods and the material prices in them.
 Public Class MaterialCostTests
     Inherits DbTest
 

@@ -1,4 +1,4 @@
-' Jobs 8 and 9: the product cost list and saving it.
+' The product cost list and saving it.
 Public Class ProductCostTests
     Inherits DbTest
 

@@ -1,4 +1,4 @@
-' Jobs 10 to 13: standard costs of materials and products.
+' Standard costs of materials and products.
 Public Class StdCostTests
     Inherits DbTest
 
